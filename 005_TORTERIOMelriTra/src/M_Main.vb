@@ -181,9 +181,9 @@ Module M_Main
                                 Dim tSuccessExport As Boolean = False
                                 For Each tFileIn As String In tzFiles
                                     ' The CAD export is expected to write the CSV beside the DWG.
-                                    ' For example, A.DWG becomes ASymbolica.CSV, with the path
-                                    ' uppercased.
-                                    Dim tFiledPF As String = tFileIn.ToUpper.Replace(".DWG", "Symbolica.CSV")
+                                    ' For example, A.DWG becomes ASymbolica.csv; the extension is
+                                    ' matched in any case.
+                                    Dim tFiledPF As String = Replace(tFileIn, ".DWG", "Symbolica.csv", , , CompareMethod.Text)
                                     If My.Computer.FileSystem.FileExists(tFiledPF) Then
 
                                         ' Only the first CSV found in a group is rewritten under
@@ -259,10 +259,10 @@ Module M_Main
                         If My.Computer.FileSystem.DirectoryExists(tDestinationDir) Then
                             Dim tMoveFile As Boolean = True
                             For Each tPDFFile As String In tFiles
-                                ' Each PDF's error log is named by replacing ".PDF" with
-                                ' "SYMBOLICA_EXPORTERR.LOG" in the uppercased path. The marker
-                                ' text is compared case-insensitively.
-                                Dim tErrFile As String = tPDFFile.ToUpper.Replace(".PDF", "SYMBOLICA_EXPORTERR.LOG")
+                                ' Each PDF's error log is named by replacing ".PDF", in any
+                                ' case, with "Symbolica_ExportErr.log". The marker text is
+                                ' compared case-insensitively.
+                                Dim tErrFile As String = Replace(tPDFFile, ".PDF", "Symbolica_ExportErr.log", , , CompareMethod.Text)
 
                                 If My.Computer.FileSystem.FileExists(tErrFile) Then
                                     If My.Computer.FileSystem.ReadAllText(tErrFile).ToUpper.Contains("TORTERIOMsg_Error".ToUpper) Then tMoveFile = False
@@ -278,9 +278,9 @@ Module M_Main
                             Dim tCsvFilesContent As String = ""
                             Dim tCsvFilesContentError As Boolean = False
                             For Each tCsvFile As String In tCsvFiles
-                                ' CSV error logs use the suffix "_EXPORTERR.LOG", not the
-                                ' SYMBOLICA one used for PDFs.
-                                Dim tErrFile As String = tCsvFile.ToUpper.Replace(".CSV", "_EXPORTERR.LOG")
+                                ' CSV error logs use the suffix "_ExportErr.log", not the
+                                ' Symbolica one used for PDFs.
+                                Dim tErrFile As String = Replace(tCsvFile, ".CSV", "_ExportErr.log", , , CompareMethod.Text)
                                 If My.Computer.FileSystem.FileExists(tErrFile) Then
                                     ' tMoveFile is never reset to True. Once any error log holds
                                     ' the marker, every remaining PDF and CSV is skipped, and the
