@@ -172,7 +172,7 @@ Module M_Main
                                 If TesterWithMsgBox Then MsgBox("Err01")
                             End If
                             If bRet Then
-                                bRet = Acad.WaitForQuiescent(acadTimeout) AndAlso Acad.exportDocument(dwg)
+                                bRet = Acad.WaitForQuiescent(acadTimeout) AndAlso Acad.exportDocument_ACAD(dwg)
                             End If
                             If bRet = False Then
                                 Debug.Print("Err02")
@@ -180,7 +180,7 @@ Module M_Main
                             End If
                             If bRet Then
                                 ' With the default factor of 10 this waits 2000.
-                                bRet = TORTERIOAdobeInterface.WaitForQuiescent(iAcadTimeoutFactor * 200)    '=10.iAcadTimeoutFactor*20
+                                bRet = ZalmeVel.WaitForQuiescent(iAcadTimeoutFactor * 200)    '=10.iAcadTimeoutFactor*20
                             End If
                             If bRet = False Then
                                 Debug.Print("Err03")
@@ -263,12 +263,12 @@ Module M_Main
         End If
 
         'adobe-Interface
-        Dim Adobe As TORTERIOAdobeInterface = Nothing
+        Dim Adobe As ZalmeVel = Nothing
         ' Adobe is started only when every drawing was converted.
         If bRet Then
             bRet = False
             Try
-                Adobe = New TORTERIOAdobeInterface
+                Adobe = New ZalmeVel
                 bRet = Adobe.initAdobeObj(Nothing)
             Catch ex As Exception
                 TORTERIOTools.TORTERIOMessaging.MessageAdd("Unknown Error during AdobeInterface - initialization", "TORTERIO.MelriTra.M_Main.Main", ex)
@@ -306,7 +306,7 @@ Module M_Main
                             Dim NewAllLog As String = key + "\" + Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica_ExportAll.log"
                             ' When the merge fails, every member's PDF and CSV is renamed with
                             ' "_RenamedToError", and any older file of that name is replaced.
-                            If Adobe.concatenateDocuments(pdLst, NewPDFname) = False Then
+                            If Adobe.concatenatePdfDocuments(pdLst, NewPDFname) = False Then
                                 For Each pdfs In pdLst.Values
                                     Dim pErr As String = pdfs
                                     Try
@@ -392,7 +392,7 @@ Module M_Main
 
         If Not Adobe Is Nothing Then
             Try
-                Adobe.myFinalize()
+                Adobe.finalizeObj()
             Catch ex As Exception
             Finally
                 Adobe = Nothing
@@ -418,7 +418,7 @@ Module M_Main
                                 ' Once any merged error log contains an error message,
                                 ' MoveOrRenameOK stays False. No further PDFs are moved, and
                                 ' those already moved are removed again below.
-                                Dim sErrLg As String = pf.ToUpper.Replace(".PDF", "SYMBOLICA_EXPORTERR.LOG")
+                                Dim sErrLg As String = Replace(pf, ".PDF", "Symbolica_ExportErr.log", , , CompareMethod.Text)
                                 If My.Computer.FileSystem.FileExists(sErrLg) Then
                                     If My.Computer.FileSystem.ReadAllText(sErrLg).ToUpper.Contains("TORTERIOMsg_Error".ToUpper) Then
                                         MoveOrRenameOK = False
@@ -432,9 +432,9 @@ Module M_Main
                             Dim allCsvText As String = ""
                             Dim m3Error As Boolean = False
                             For Each cf In csvlist
-                                ' "XSymbolica.csv" maps to "XSYMBOLICA_EXPORTERR.LOG", the
+                                ' "XSymbolica.csv" maps to "XSymbolica_ExportErr.log", the
                                 ' same merged error log that was built next to the merged PDF.
-                                Dim sErrLg As String = cf.ToUpper.Replace(".CSV", "_EXPORTERR.LOG")
+                                Dim sErrLg As String = Replace(cf, ".CSV", "_ExportErr.log", , , CompareMethod.Text)
                                 If My.Computer.FileSystem.FileExists(sErrLg) Then
                                     If MoveOrRenameOK Then
                                         If My.Computer.FileSystem.ReadAllText(sErrLg).ToUpper.Contains("TORTERIOMsg_Error".ToUpper) Then

@@ -494,7 +494,7 @@ namespace TORTERIO
         /// the budget, e.g. 60 s allows 12 busy samples. The call always waits at least 5 s, and
         /// returns false at once if TimeInSeconds is 0 or less.
         /// </summary>
-        public bool WaitForQuiescent(int TimeInSeconds, bool ReturnValueIfProcessMissing)
+        public bool WaitForQuiescent(int TimeInSeconds, bool ReturnValueIfProcessMissing = false)
         {
             // returns True as soon as the process is not busy for a 5 second interval
             // returns False when TimeInSeconds of busy intervals are used up
