@@ -54,16 +54,10 @@ Partial Public Class ZalmeVel
         If myProcesses.Length = 0 Then Return True
         Dim TimeInMilliSeconds As Integer = TimeInSeconds * 1000
         While TimeInMilliSeconds > 0
-            Dim t1 As TimeSpan = TimeSpan.Zero
-            For Each myProcess In myProcesses
-                t1 += myProcess.TotalProcessorTime
-            Next
+            Dim t1 As Double = myProcesses.Sum(Function(p) p.TotalProcessorTime.TotalMilliseconds)
             Threading.Thread.Sleep(5000)
-            Dim t2 As TimeSpan = TimeSpan.Zero
-            For Each myProcess In myProcesses
-                t2 += myProcess.TotalProcessorTime
-            Next
-            If (t2 - t1).TotalMilliseconds <= 150 Then Return True
+            Dim t2 As Double = myProcesses.Sum(Function(p) p.TotalProcessorTime.TotalMilliseconds)
+            If t2 - t1 <= 150 Then Return True
             TimeInMilliSeconds -= 5000
         End While
         Return False
