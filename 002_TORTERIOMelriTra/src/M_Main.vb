@@ -300,10 +300,10 @@ Module M_Main
                             ' the last three of the group key; for the example the merged file
                             ' is "06.225-026D-A1007-.pdf" and its CSV is
                             ' "06.225-026D-A1007-Symbolica.csv".
-                            Dim NewPDFname As String = key + "\" + Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + ".pdf"
-                            Dim NewCsvName As String = key + "\" + Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica.csv"
-                            Dim NewErrLog As String = key + "\" + Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica_ExportErr.log"
-                            Dim NewAllLog As String = key + "\" + Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica_ExportAll.log"
+                            Dim NewPDFname As String = My.Computer.FileSystem.CombinePath(key, Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + ".pdf")
+                            Dim NewCsvName As String = My.Computer.FileSystem.CombinePath(key, Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica.csv")
+                            Dim NewErrLog As String = My.Computer.FileSystem.CombinePath(key, Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica_ExportErr.log")
+                            Dim NewAllLog As String = My.Computer.FileSystem.CombinePath(key, Left(My.Computer.FileSystem.GetFileInfo(lastPDF).Name, 18) + "Symbolica_ExportAll.log")
                             ' When the merge fails, every member's PDF and CSV is renamed with
                             ' "_RenamedToError", and any older file of that name is replaced.
                             If Adobe.concatenatePdfDocuments(pdLst, NewPDFname) = False Then
