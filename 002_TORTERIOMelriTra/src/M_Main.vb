@@ -52,7 +52,7 @@ Module M_Main
                     ' "-R5" gives IndexOf 1, Mid from position 3, and a value of 5. Only
                     ' values above 1 replace the default of 1, but any "R" switches
                     ' single-drawing mode on.
-                    Dim iRdmp As Integer = Val(Mid(cmndLnArgs.Item(i), cmndLnArgs.Item(i).IndexOf("R") + 2))
+                    Dim iRdmp As Integer = Val(Mid(cmndLnArgs.Item(i), cmndLnArgs.Item(i).ToUpper.IndexOf("R") + 2))
                     If iRdmp > 1 Then radWPerSingleDrawing = iRdmp
                     singleDrawingMode = True
                 End If
@@ -144,7 +144,8 @@ Module M_Main
                 Dim iRadWMax As Integer = radWPerSingleDrawing
                 If Not singleDrawingMode Then iRadWMax = Int32.MaxValue
                 For Each dwg In dwgfielList
-                    ' Setting ixTry to -1 is what ends the While loop for this drawing.
+                    ' Setting ixTry to -1 ends the While loop for this drawing; each failed attempt
+                    ' counts it down, so a drawing gets at most two.
                     Dim ixTry As Integer = 2    'only 2 attempts for hang-situation with accadHasFreezed
                     While ixTry > 0
                         If Acad Is Nothing Then
@@ -212,10 +213,9 @@ Module M_Main
                             Else
                                 ' AcadProcess hangs on File dwg -> kill all acads in same session as this program
                                 Dim ProgSessionID As Integer = Process.GetCurrentProcess.SessionId
-                                ' This kills every process named "acad" in this program's
-                                ' Windows session, including AutoCAD instances not started by
-                                ' this tool.
-                                Dim acads() As Process = Process.GetProcessesByName("acad")
+                                ' This kills every process of the CAD program in this program's
+                                ' Windows session, including instances not started by this tool.
+                                Dim acads() As Process = Process.GetProcessesByName(AcadVersionSpecific.AppProcessName)
                                 If Not acads Is Nothing AndAlso acads.Length > 0 Then
                                     For Each acd In acads
                                         Try
@@ -225,10 +225,12 @@ Module M_Main
                                         End Try
                                     Next
                                 End If
-                                If ixTry <= 0 Then
+                                If ixTry > 1 Then
                                     TORTERIOTools.TORTERIOMessaging.MessageAdd("AutoCAD hangs on exporting the file '" + dwg + "', retry follows.", "TORTERIO.MelriTra.Main", , TORTERIOTools.TORTERIOMessaging.MsgTypes.Warning)
                                     If TesterWithMsgBox Then MsgBox("Err11 " + ixTry.ToString)
                                     ixTry -= 1
+                                    ' The killed session is dropped, so the retry starts a new one.
+                                    Acad = Nothing
                                 Else
                                     TORTERIOTools.TORTERIOMessaging.MessageAdd("AutoCAD hangs on exporting the file '" + dwg + "', EXPORT COMPLETELY INTERRUPTED", "TORTERIO.MelriTra.Main")
                                     If TesterWithMsgBox Then MsgBox("Err12 " + ixTry.ToString)
@@ -242,6 +244,7 @@ Module M_Main
                             End If
                         Else
                             TORTERIOTools.TORTERIOMessaging.MessageAdd("Unknown Error occured (AcadProcess not started for handling file:'" + dwg + "')", "TORTERIO.MelriTra.Main")
+                            ixTry -= 1
                         End If
                     End While
                 Next
@@ -315,11 +318,11 @@ Module M_Main
                                         Dim newFilebody As String = filePath & "_RenamedToError"
                                         If My.Computer.FileSystem.FileExists(filePath & ".pdf") Then
                                             If My.Computer.FileSystem.FileExists(newFilebody & ".pdf") Then My.Computer.FileSystem.DeleteFile(newFilebody & ".pdf")
-                                            My.Computer.FileSystem.RenameFile(filePath & ".pdf", newFilebody & ".pdf")
+                                            My.Computer.FileSystem.RenameFile(filePath & ".pdf", My.Computer.FileSystem.GetName(newFilebody & ".pdf"))
                                         End If
-                                        If My.Computer.FileSystem.FileExists(filePath & ".csv") Then
-                                            If My.Computer.FileSystem.FileExists(newFilebody & ".csv") Then My.Computer.FileSystem.DeleteFile(newFilebody & ".csv")
-                                            My.Computer.FileSystem.RenameFile(filePath & ".csv", newFilebody & ".csv")
+                                        If My.Computer.FileSystem.FileExists(filePath & "Symbolica.csv") Then
+                                            If My.Computer.FileSystem.FileExists(newFilebody & "Symbolica.csv") Then My.Computer.FileSystem.DeleteFile(newFilebody & "Symbolica.csv")
+                                            My.Computer.FileSystem.RenameFile(filePath & "Symbolica.csv", My.Computer.FileSystem.GetName(newFilebody & "Symbolica.csv"))
                                         End If
                                     Catch ex As Exception
                                         TORTERIOTools.TORTERIOMessaging.MessageAdd("Error renaming to '*_renamedToError.*'", "TORTERIO.MelriTra.M_Main.Main", ex)

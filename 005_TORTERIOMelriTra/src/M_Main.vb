@@ -56,7 +56,7 @@ Module M_Main
                     If tTmpInt > 0 Then tMaxParallelBricsCadProcesses = tTmpInt
                 ElseIf tCmdArgs.Item(tZ).StartsWith("-") Then
                     If tCmdArgs.Item(tZ).ToUpper.Contains("R") Then
-                        tTmpInt = CInt(Val(Mid(tCmdArgs.Item(tZ), tCmdArgs.Item(tZ).IndexOf("R") + 2)))
+                        tTmpInt = CInt(Val(Mid(tCmdArgs.Item(tZ), tCmdArgs.Item(tZ).ToUpper.IndexOf("R") + 2)))
                         ' R0 and R1 keep the default of 1. Any R option still sets tRunDayOfWeek.
                         If tTmpInt > 1 Then tRunTime = tTmpInt
                         tRunDayOfWeek = True

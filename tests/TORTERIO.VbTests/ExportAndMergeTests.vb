@@ -38,4 +38,17 @@ Public Class ExportAndMergeTests
 
         Assert.Empty(Directory.GetFiles(Path.Combine(root, "dest"), "*", SearchOption.AllDirectories))
     End Sub
+
+    <Fact>
+    Public Sub AFailedExportIsRetriedOnceInANewSession()
+        ' The stand-in can't write the CSV beside a drawing named this long, so each export fails.
+        Dim root As String = NewFolder("in", "pdf", "temp", "dest")
+        Dim first As String = Path.Combine(root, "in", New String("L"c, 243) & ".dwg")
+        File.WriteAllText(first, "drawing")
+        RegisterBricsCAD()
+        Run(Program, first, Path.Combine(root, "pdf"), Path.Combine(root, "temp"), Path.Combine(root, "dest"))
+
+        Dim log As String = File.ReadAllText(first & ".ErrLog")
+        Assert.Matches("(?s)initialize - succeeded.*retry follows.*initialize - succeeded.*EXPORT COMPLETELY INTERRUPTED", log)
+    End Sub
 End Class
