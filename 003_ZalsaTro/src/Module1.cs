@@ -329,10 +329,11 @@ namespace ZalsaTro
                                     // takes as Enter, so one line can hold a command and its
                                     // answers. The trailing return finishes the last one. For
                                     // example, "_QSAVE;" is sent as "_QSAVE\r\r".
-                                    Module1.TORTERIOSendCommand(doc, cmd.Replace("%SOURCEPATH%", Module1.SourcePath).Replace("%DESTPATH%", Module1.DestPath).Replace(";", "\r") + "\r");
+                                    bool sent = Module1.TORTERIOSendCommand(doc, cmd.Replace("%SOURCEPATH%", Module1.SourcePath).Replace("%DESTPATH%", Module1.DestPath).Replace(";", "\r") + "\r");
                                     // The log keeps the semicolons and gets no carriage returns,
-                                    // so it shows the command line as written in the file.
-                                    str = str + "\r\n" + cmd.Replace("%SOURCEPATH%", Module1.SourcePath).Replace("%DESTPATH%", Module1.DestPath);
+                                    // so it shows the command line as written in the file, marked
+                                    // when it could not be sent.
+                                    str = str + "\r\n" + (sent ? "" : "Befehl nicht gesendet: ") + cmd.Replace("%SOURCEPATH%", Module1.SourcePath).Replace("%DESTPATH%", Module1.DestPath);
                                 }
                             }
                             // Documents are closed without saving, so the commands must save any
@@ -360,17 +361,18 @@ namespace ZalsaTro
                 }
                 finally
                 {
-                    // This runs on success and on error alike. It replaces the whole log file
-                    // instead of appending to it.
-                    File.WriteAllText(Module1.tLogFile.FullName, str);
+                    // This runs on success and on error alike, with the default log file when an
+                    // error came before it was set. It replaces the whole log file instead of
+                    // appending to it.
+                    File.WriteAllText((Module1.tLogFile ?? new FileInfo(Path.Combine(MyProject.Application.Info.DirectoryPath, "ZalsaTro.log"))).FullName, str);
                 }
             }
         }
 
-        private static void TORTERIOSendCommand(AcadDocument doc, string cmd)
+        private static bool TORTERIOSendCommand(AcadDocument doc, string cmd)
         {
             // There are up to 10 tries with a 2 second pause after each failure. If all fail, the
-            // command is dropped without notice and the next one is sent.
+            // command is dropped, false is returned and the next one is sent.
             int num = 10;
             bool flag = false;
             while (!flag && num > 0)
@@ -389,6 +391,7 @@ namespace ZalsaTro
                     ProjectData.ClearProjectError();
                 }
             }
+            return flag;
         }
     }
 }

@@ -29,10 +29,12 @@ namespace TORTERIO.Tests
             return dir;
         }
 
-        public static void Run(string exe, string arguments)
+        /// <summary>Without a display, a message box can't show, so none waits for a click.</summary>
+        public static void Run(string exe, string arguments, bool display = true)
         {
             var start = new ProcessStartInfo("mono", "\"" + exe + "\" " + arguments) { UseShellExecute = false, WorkingDirectory = Path.GetDirectoryName(exe) };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            if (!display) start.EnvironmentVariables.Remove("DISPLAY");
             using (var process = Process.Start(start))
                 if (!process.WaitForExit(600000)) { process.Kill(); throw new TimeoutException(exe); }
         }

@@ -42,5 +42,15 @@ namespace TORTERIO.Tests
 
             Assert.Contains("Datei nicht gefunden. (" + drawing + ")", File.ReadAllText(log));
         }
+
+        [Fact]
+        public void AnArgumentTooShortStillWritesTheDefaultLog()
+        {
+            string app = Install();
+
+            Programs.Run(Path.Combine(app, "ZalsaTro.exe"), "-", display: false);
+
+            Assert.True(File.Exists(Path.Combine(app, "ZalsaTro.log")));
+        }
     }
 }
