@@ -152,6 +152,7 @@ namespace TORTERIO
                     Information.Err().Clear();
                 }
             }
+            else Args = true;
             //----------------------------
             //return result: CAD App was opened?
             // new errors occurred -->  initialize failed
@@ -180,6 +181,8 @@ namespace TORTERIO
                     Information.Err().Clear();
                 }
 
+                pAcadAppCOM = null;
+                pAcadProcess = null;
                 Args = false;
             }
             // no new errors -->  initialize succeeded
@@ -254,11 +257,9 @@ namespace TORTERIO
             // prozess eigener acad beenden
             try
             {
-                // Looks for processes named "acad", not the name in
-                // AcadVersionSpecific.AppProcessName.
-                if (Process.GetProcessesByName("acad") is object)
+                if (Process.GetProcessesByName(AcadVersionSpecific.AppProcessName) is object)
                 {
-                    foreach (Process p in Process.GetProcessesByName("acad"))
+                    foreach (Process p in Process.GetProcessesByName(AcadVersionSpecific.AppProcessName))
                     {
                         if (p.SessionId == Process.GetCurrentProcess().SessionId) p.Kill();
                     }
