@@ -157,6 +157,7 @@ Partial Public Class ZalmeVel
                                             Try
                                                 mySourcePdf.Close()
                                             Catch ex As Exception
+                                                MessageAdd("AdobeInterface:concatenate - Error while closing '" & myFileName & "'", "TORTERIO.TORTERIO_ExportDms.AdobeInterface.concatenateDocuments", ex, MsgTypes.MsgErrOnly, False, Nothing)
                                                 myContinue = False
                                             End Try
                                         End If
@@ -183,6 +184,8 @@ Partial Public Class ZalmeVel
                                     myDestPdf.Close()
                                 End If
                             End Try
+                        Else
+                            myDestPdf.Close()
                         End If
                     Else
                         MessageAdd("AdobeInterface:concatenate - DestFileName allready exists and is not eraseable", "TORTERIO.TORTERIO_ExportDms.AdobeInterface.concatenateDocuments", Nothing, MsgTypes.MsgErrOnly, False, Nothing)
