@@ -1,5 +1,5 @@
 // Small working replacement for Acrobat's automation types, which need Acrobat on Windows: only
-// what ZalmeVel (004) calls. The PDF work (opening, inserting pages, rotating, saving) is done for
+// what ZalmeVel calls. The PDF work (opening, inserting pages, rotating, saving) is done for
 // real by PDFsharp.
 using System.Collections.Generic;
 using System.IO;

@@ -1,5 +1,5 @@
 // Stand-in for BricsCAD and its export add-in, which can't run on these machines. It is no CAD
-// system: it holds only what AcadInterface (001) and ZalsaTro (003) call of BricsCAD's automation
+// system: it holds only what AcadInterface and ZalsaTro call of BricsCAD's automation
 // interface, and its export commands write the files their callers read (a blank one-page PDF, the
 // Symbolica CSV and the export logs). Run as bricscad.exe it is an idle process that stands for the
 // running program; "/register" writes the install key that BricsCAD's installer writes.

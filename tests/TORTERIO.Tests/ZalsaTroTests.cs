@@ -9,7 +9,7 @@ namespace TORTERIO.Tests
         private static string Install()
         {
             string app = Programs.NewFolder();
-            string bin = Programs.Bin("003_ZalsaTro/src");
+            string bin = Programs.Bin("ZalsaTro");
             foreach (string file in Directory.GetFiles(bin)) File.Copy(file, Path.Combine(app, Path.GetFileName(file)));
             string config = Path.Combine(app, "ZalsaTro.exe.config");
             File.WriteAllText(config, File.ReadAllText(config).Replace("24.0.Bricscad (x64 Cnt)", Path.Combine(Programs.Bin("stubs/BricscadApp"), "bricscad.exe")));

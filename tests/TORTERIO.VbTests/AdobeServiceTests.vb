@@ -1,4 +1,4 @@
-''' <summary>The Acrobat service ZalmeVel (004), served by its example host.</summary>
+''' <summary>The Acrobat service ZalmeVel, served by its example host.</summary>
 Public Class AdobeServiceTests
 
     ''' <summary>The example host, started as the README says, and a channel to it; Enter ends it.</summary>
@@ -8,7 +8,7 @@ Public Class AdobeServiceTests
         Public ReadOnly Service As iZalmeVel
 
         Public Sub New()
-            Dim start As New ProcessStartInfo("mono", """" & Path.Combine(Bin("004_TORTERIOTORTERIOAdobeRemoteServi/example"), "ZalmeVelHost.exe") & """") With {
+            Dim start As New ProcessStartInfo("mono", """" & Path.Combine(Bin("TORTERIO.AdobeRemoteService.Host"), "ZalmeVelHost.exe") & """") With {
                 .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
             pProcess = Process.Start(start)
             Assert.StartsWith("ZalmeVel listens at http://localhost:8000/ZalmeVel", pProcess.StandardOutput.ReadLine())

@@ -1,6 +1,6 @@
-''' <summary>The batch export through BricsCAD (005).</summary>
+''' <summary>The batch export through BricsCAD (TORTERIO.MelriTra.Brics).</summary>
 Public Class BatchExportTests
-    Private ReadOnly Program As String = Path.Combine(Bin("005_TORTERIOMelriTra/src"), "TORTERIOMelriTra.exe")
+    Private ReadOnly Program As String = Path.Combine(Bin("TORTERIO.MelriTra.Brics"), "TORTERIOMelriTra.exe")
 
     <Fact>
     Public Sub DeliversThePdfsAndOneCsvRenamedByGroup()

@@ -1,6 +1,6 @@
-''' <summary>The export through the CAD with PDFs merged by Acrobat (002).</summary>
+''' <summary>The export through the CAD with PDFs merged by Acrobat (TORTERIO.MelriTra.Acad).</summary>
 Public Class ExportAndMergeTests
-    Private ReadOnly Program As String = Path.Combine(Bin("002_TORTERIOMelriTra/src"), "TORTERIOMelriTra.exe")
+    Private ReadOnly Program As String = Path.Combine(Bin("TORTERIO.MelriTra.Acad"), "TORTERIOMelriTra.exe")
 
     ''' <summary>Runs the program on two drawings of one group and on the other drawings named; returns its folder.</summary>
     Private Function RunOnTwoDrawings(secondDrawing As String, ParamArray otherDrawings As String()) As String
