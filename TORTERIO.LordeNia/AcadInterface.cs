@@ -34,7 +34,7 @@ namespace TORTERIO
         /// </summary>
         public bool initAcadObj(int WaitTimeSeconds)
         {
-            bool Args = false;
+            bool result = false;
             // Baseline of the last error message ID; any error logged after this point, even by
             // nested calls, marks the whole call as failed.
             long Errors = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg);
@@ -56,12 +56,11 @@ namespace TORTERIO
                             Microsoft.Win32.RegistryKey key = AcadVersionSpecific.getAcadRegKey(); 
                             if (key is object)
                             {
-                                string tmp = "InstallDir";
                                 string exeFileName = AcadVersionSpecific.AppExeName;
                                 // Throws if the key has no InstallDir value; the outer catch
                                 // swallows that and the call ends with the "could not be started"
                                 // error.
-                                string FileNameWithPath = key.GetValue(tmp).ToString() + "\\" + exeFileName;
+                                string FileNameWithPath = key.GetValue(AcadVersionSpecific.AppLocationRegItem).ToString() + "\\" + exeFileName;
                                 if (My.MyProject.Computer.FileSystem.FileExists(FileNameWithPath))
                                 {
                                     var CADProcess = Process.Start(FileNameWithPath);
@@ -138,11 +137,11 @@ namespace TORTERIO
                         // be judged by the process going idle afterwards.
                         pAcadAppCOM.ActiveDocument.SendCommand(@"netload " + AcadVersionSpecific.SymbolicaLoadString + "\r");
 
-                        if  (WaitForQuiescent(60, false)) Args = true;
+                        if  (WaitForQuiescent(60, false)) result = true;
                         else
                         {
                             TORTERIOMessaging.MessageAdd2(@"Symbolica not loaded (timeout reached), initialization cancelled", null, TORTERIOMessaging.MsgTypes.ErrorMsg);
-                            Args = false;
+                            result = false;
                         }
                     }
                 }
@@ -152,7 +151,7 @@ namespace TORTERIO
                     Information.Err().Clear();
                 }
             }
-            else Args = true;
+            else result = true;
             //----------------------------
             //return result: CAD App was opened?
             // new errors occurred -->  initialize failed
@@ -183,7 +182,7 @@ namespace TORTERIO
 
                 pAcadAppCOM = null;
                 pAcadProcess = null;
-                Args = false;
+                result = false;
             }
             // no new errors -->  initialize succeeded
             else
@@ -191,7 +190,7 @@ namespace TORTERIO
                 TORTERIOMessaging.MessageAdd2(CADProductName + @" initialize - succeeded", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             }
 
-            return Args;
+            return result;
         }
 
         /// <summary>
@@ -200,7 +199,7 @@ namespace TORTERIO
         /// </summary>
         public bool myFinalize()
         {
-            bool Args = false;
+            bool result = false;
             long Errors = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg);
             TORTERIOMessaging.MessageAdd2(CADProductName + @" finalize - Start", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             //----------------------------
@@ -211,7 +210,7 @@ namespace TORTERIO
                 {
                     // Counts down so that closing a document does not shift the indexes still to
                     // be visited.
-                    for (int i = checked(pAcadAppCOM.Documents.Count - 1); i >= 0; i += -1)
+                    for (int i = checked(pAcadAppCOM.Documents.Count - 1); i >= 0; i--)
                     {
                         try
                         {
@@ -278,7 +277,7 @@ namespace TORTERIO
                 TORTERIOMessaging.MessageAdd2(CADProductName + @" finalize - End / succeeded", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             }
 
-            return Args;
+            return result;
         }
 
         /// <summary>
@@ -288,7 +287,7 @@ namespace TORTERIO
         /// </summary>
         public bool openDocument(string DwgName)
         {
-            bool Args = false;
+            bool result = false;
             long Errors = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg);
             BricscadApp.AcadDocument doc;
             TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' load - Start", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
@@ -316,7 +315,7 @@ namespace TORTERIO
                             if (doc is object)
                             {
                                 doc.Activate();
-                                Args = true;
+                                result = true;
                             }
                             else
                             {
@@ -344,14 +343,14 @@ namespace TORTERIO
             if (TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg) > Errors)
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' load - failed", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
-                Args = false;
+                result = false;
             }
             else
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' load - succeeded", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             }
 
-            return Args;
+            return result;
         }
 
         /// <summary>
@@ -360,7 +359,7 @@ namespace TORTERIO
         /// </summary>
         public bool closeDocument(string DwgName)
         {
-            bool Args = false;
+            bool result = false;
             long Errors = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg);
             TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' close - Start", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             //----------------------------
@@ -377,7 +376,7 @@ namespace TORTERIO
                         }
                     }
 
-                    Args = true;
+                    result = true;
                 }
                 catch (Exception ex)
                 {
@@ -389,14 +388,14 @@ namespace TORTERIO
             if (TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg) > Errors)
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' close - failed", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
-                Args = false;
+                result = false;
             }
             else
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' close - succeeded", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             }
 
-            return Args;
+            return result;
         }
 
         /// <summary>
@@ -405,7 +404,7 @@ namespace TORTERIO
         /// </summary>
         public bool exportDocument_ACAD(string DwgName)
         {
-            bool Args = false;
+            bool result = false;
             long Errors = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg);
             TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' Export - Start", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             //----------------------------
@@ -417,7 +416,7 @@ namespace TORTERIO
                     TORTERIOMessaging.MessageAdd2(@"ExportDms failed (timeout reached), File: '" + DwgName + @"'", null, TORTERIOMessaging.MsgTypes.ErrorMsg);
                 else
                 {
-                    Args = true;
+                    result = true;
                 }
             }
             catch (Exception ex)
@@ -429,14 +428,14 @@ namespace TORTERIO
             if (TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg) > Errors)
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' Export - failed", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
-                Args = false;
+                result = false;
             }
             else
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + DwgName + @"' Export - succeeded", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             }
 
-            return Args;
+            return result;
         }
 
         /// <summary>
@@ -445,7 +444,7 @@ namespace TORTERIO
         /// </summary>
         public bool exportDocument_BRICS(string[] DwgNames)
         {
-            bool Args = false;
+            bool result = false;
             long Errors = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg);
             // Logged before the null check, so a null array reaches Strings.Join here.
             TORTERIOMessaging.MessageAdd2(@"Documents '" + Strings.Join(DwgNames, ",") + @"' Export - Start", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
@@ -463,7 +462,7 @@ namespace TORTERIO
                         TORTERIOMessaging.MessageAdd2(@"ExportDms failed (timeout reached), Files: '" + Strings.Join(DwgNames, ",") + @"'", null, TORTERIOMessaging.MsgTypes.ErrorMsg);
                     else
                     {
-                        Args = true;
+                        result = true;
                     }
                 }
                 catch (Exception ex)
@@ -480,14 +479,14 @@ namespace TORTERIO
             if (TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.ErrorMsg) > Errors)
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + Strings.Join(DwgNames, ",") + @"' Export - failed", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
-                Args = false;
+                result = false;
             }
             else
             {
                 TORTERIOMessaging.MessageAdd2(@"Document '" + Strings.Join(DwgNames, ",") + @"' Export - succeeded", null, TORTERIOMessaging.MsgTypes.ProcessDetail);
             }
 
-            return Args;
+            return result;
         }
 
         /// <summary>
@@ -500,13 +499,13 @@ namespace TORTERIO
             // returns True as soon as the process is not busy for a 5 second interval
             // returns False when TimeInSeconds of busy intervals are used up
             // returns the second parameter if there is no process
-            bool Args = ReturnValueIfProcessMissing;
+            bool result = ReturnValueIfProcessMissing;
             if (pAcadProcess is object)
             {
                 // wait until app is available
-                Args = false;
+                result = false;
                 int TimeInMilliSeconds = checked(TimeInSeconds * 1000);
-                while (!Args && TimeInMilliSeconds > 0)
+                while (!result && TimeInMilliSeconds > 0)
                 {
                     var t1 = pAcadProcess.TotalProcessorTime;
                     System.Threading.Thread.Sleep(5000);
@@ -517,12 +516,12 @@ namespace TORTERIO
                     if ((t2 - t1).TotalMilliseconds > 150d) TimeInMilliSeconds = checked(TimeInMilliSeconds - 5000);
                     else
                     {
-                        Args = true;
+                        result = true;
                     }
                 }
             }
 
-            return Args;
+            return result;
         }
     }
 }
