@@ -49,7 +49,7 @@ namespace ZalsaTro
                             while (enumerator.MoveNext())
                             {
                                 AcadDocument current = (AcadDocument)(enumerator.Current);
-                                current.Close(RuntimeHelpers.GetObjectValue(false), RuntimeHelpers.GetObjectValue(Missing.Value));
+                                current.Close(false, Missing.Value);
                             }
                         }
                         finally
@@ -62,10 +62,9 @@ namespace ZalsaTro
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        Exception exception = ex;
                         ProjectData.ClearProjectError();
                     }
-                    oldBrics = (AcadApplication)null;
+                    oldBrics = null;
                     // Quit returns before the process has exited, so there is a pause before the
                     // processes are listed and killed.
                     Thread.Sleep(5000);
@@ -86,7 +85,6 @@ namespace ZalsaTro
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        Exception exception = ex;
                         ProjectData.ClearProjectError();
                     }
                     checked { ++index; }
@@ -95,9 +93,8 @@ namespace ZalsaTro
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception exception = ex;
                 // Only errors outside the per-process catches reach this message box.
-                Interaction.MsgBox((object)("Fehler beim beenden alter Bricscad Instanzen\r\n\r\n" + exception.ToString()));
+                Interaction.MsgBox("Fehler beim beenden alter Bricscad Instanzen\r\n\r\n" + ex.ToString());
                 ProjectData.ClearProjectError();
             }
             try
@@ -117,7 +114,6 @@ namespace ZalsaTro
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception exception = ex;
                 ProjectData.ClearProjectError();
             }
         }
@@ -140,8 +136,8 @@ namespace ZalsaTro
                             enumerator = ((IEnumerable)oldBrics.Documents).GetEnumerator();
                             while (enumerator.MoveNext())
                             {
-                                object objectValue = RuntimeHelpers.GetObjectValue(enumerator.Current);
-                                NewLateBinding.LateCall(objectValue, (Type)null, "Close", new object[] { false }, (string[])null, (Type[])null, (bool[])null, true);
+                                object document = enumerator.Current;
+                                NewLateBinding.LateCall(document, null, "Close", new object[] { false }, null, null, null, true);
                             }
                         }
                         finally
@@ -153,10 +149,9 @@ namespace ZalsaTro
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        Exception exception = ex;
                         ProjectData.ClearProjectError();
                     }
-                    oldBrics = (AcadApplication)null;
+                    oldBrics = null;
                 }
                 Process[] processes = Process.GetProcesses();
                 for (int index = 0; index < processes.Length; ++index)
@@ -169,7 +164,7 @@ namespace ZalsaTro
                 }
                 // The path comes from settings and is started with the fixed Param arguments.
                 Process.Start(BricsExePath, MySettingsProperty.Settings.Param);
-                AcadApplication getObject = null;
+                AcadApplication brics = null;
                 int num = 0;
                 do
                 {
@@ -180,21 +175,20 @@ namespace ZalsaTro
                         // fails until the newly started BricsCAD has registered itself, so it is
                         // retried once a second, 121 times in all (num 0 to 120). If no attempt
                         // succeeds, null is returned.
-                        getObject = (AcadApplication)Interaction.GetObject((string)null, "BricscadApp.AcadApplication");
-                        getObject.Visible = true;
+                        brics = (AcadApplication)Interaction.GetObject(null, "BricscadApp.AcadApplication");
+                        brics.Visible = true;
                         Thread.Sleep(2000);
                         break;
                     }
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        Exception exception = ex;
                         ProjectData.ClearProjectError();
                     }
                     checked { ++num; }
                 }
                 while (num <= 120);
-                return getObject;
+                return brics;
             }
         }
 
@@ -203,11 +197,11 @@ namespace ZalsaTro
         {
             unchecked
             {
-                string str = "";
+                string logText = "";
                 StringCollection stringCollection = new StringCollection();
                 // Any BricsCAD left over from an earlier run is removed before the arguments are
                 // read.
-                Module1.KillBricsCAD((AcadApplication)null);
+                Module1.KillBricsCAD(null);
                 try
                 {
                     int num = checked(args.Length - 1);
@@ -246,27 +240,27 @@ namespace ZalsaTro
                         Module1.tLogFile = new FileInfo(Path.Combine(MyProject.Application.Info.DirectoryPath, "ZalsaTro.log"));
                     if (Module1.FullLog)
                     {
-                        if (Operators.CompareString(str, "", false) == 0)
-                            str = "###" + Strings.Format(DateAndTime.Now, "yyyyMMdd_HHmmss") + "####";
-                        str =
-                            str +
+                        if (Operators.CompareString(logText, "", false) == 0)
+                            logText = "###" + Strings.Format(DateAndTime.Now, "yyyyMMdd_HHmmss") + "####";
+                        logText =
+                            logText +
                             "\r\nSourceFile: " + Module1.SourceFile;
-                        str +=
+                        logText +=
                             "\r\nSourcePath: " + Module1.SourcePath;
-                        str +=
+                        logText +=
                             "\r\nDestPath: " + Module1.DestPath;
-                        str +=
+                        logText +=
                             "\r\nOverwrite: " + Module1.Overwrite.ToString();
-                        str +=
+                        logText +=
                             "\r\ntLogFile: " + Module1.tLogFile.FullName;
                     }
                     // If the source file is missing, BricsCAD is not started and only this note is
                     // logged.
                     if (!File.Exists(Module1.SourceFile))
                     {
-                        if (Operators.CompareString(str, "", false) == 0)
-                            str = "###" + Strings.Format(DateAndTime.Now, "yyyyMMdd_HHmmss") + "####";
-                        str = str + "\r\nDatei nicht gefunden. (" + Module1.SourceFile + ")";
+                        if (Operators.CompareString(logText, "", false) == 0)
+                            logText = "###" + Strings.Format(DateAndTime.Now, "yyyyMMdd_HHmmss") + "####";
+                        logText = logText + "\r\nDatei nicht gefunden. (" + Module1.SourceFile + ")";
                     }
                     else
                     {
@@ -276,35 +270,34 @@ namespace ZalsaTro
                         if (File.Exists(path))
                         {
                             string bricsPath = MySettingsProperty.Settings.BricsCADPath;
-                            AcadApplication acadApplication = Module1.GetBrics(ref bricsPath, (AcadApplication)null);
+                            AcadApplication acadApplication = Module1.GetBrics(ref bricsPath, null);
                             // GetBrics takes the path by ref, so whatever it leaves in the
                             // variable is copied back into the settings object.
                             MySettingsProperty.Settings.BricsCADPath = bricsPath;
                             AcadDocument doc = null;
-                            bool flag = false;
+                            bool opened = false;
                             // There are up to 5 attempts to open the drawing. Each failure
                             // restarts BricsCAD 11 times (index 0 to 10), and each restart can
                             // poll for up to about 121 seconds. A failing drawing can therefore
                             // block for a long time.
                             num = 5;
-                            while (!flag & num > 0)
+                            while (!opened & num > 0)
                             {
                                 try
                                 {
                                     // The second argument opens the drawing read-only.
-                                    doc = acadApplication.Documents.Open(Module1.SourceFile, (object)true, RuntimeHelpers.GetObjectValue(Missing.Value));
-                                    flag = true;
+                                    doc = acadApplication.Documents.Open(Module1.SourceFile, true, Missing.Value);
+                                    opened = true;
                                 }
                                 catch (Exception ex)
                                 {
                                     ProjectData.SetProjectError(ex);
-                                    Exception exception = ex;
                                     int index = 0;
                                     do
                                     {
                                         Thread.Sleep(500);
                                         bricsPath = MySettingsProperty.Settings.BricsCADPath;
-                                        acadApplication = Module1.GetBrics(ref bricsPath, (AcadApplication)null);
+                                        acadApplication = Module1.GetBrics(ref bricsPath, null);
                                         MySettingsProperty.Settings.BricsCADPath = bricsPath;
                                         checked { ++index; }
                                     }
@@ -314,15 +307,14 @@ namespace ZalsaTro
                                     ProjectData.ClearProjectError();
                                 }
                             }
-                            if (!flag)
+                            if (!opened)
                             {
-                                Interaction.MsgBox((object)("Datei: \r\n" + Module1.SourceFile + "\r\nkonnte nicht geöffnet werden"));
+                                Interaction.MsgBox("Datei: \r\n" + Module1.SourceFile + "\r\nkonnte nicht geöffnet werden");
                             }
                             else
                             {
-                                string[] lines = File.ReadAllLines(path);
-                                string[] readcommands = lines;
-                                for (int i = 0; i < readcommands.Length; i = i + 1)
+                                string[] readcommands = File.ReadAllLines(path);
+                                for (int i = 0; i < readcommands.Length; i++)
                                 {
                                     string cmd = readcommands[i];
                                     // Each semicolon becomes a carriage return, which BricsCAD
@@ -333,7 +325,7 @@ namespace ZalsaTro
                                     // The log keeps the semicolons and gets no carriage returns,
                                     // so it shows the command line as written in the file, marked
                                     // when it could not be sent.
-                                    str = str + "\r\n" + (sent ? "" : "Befehl nicht gesendet: ") + cmd.Replace("%SOURCEPATH%", Module1.SourcePath).Replace("%DESTPATH%", Module1.DestPath);
+                                    logText = logText + "\r\n" + (sent ? "" : "Befehl nicht gesendet: ") + cmd.Replace("%SOURCEPATH%", Module1.SourcePath).Replace("%DESTPATH%", Module1.DestPath);
                                 }
                             }
                             // Documents are closed without saving, so the commands must save any
@@ -342,21 +334,20 @@ namespace ZalsaTro
                         }
                         else
                         {
-                            Interaction.MsgBox((object)("Commandfile nicht gefunden -- " + path));
+                            Interaction.MsgBox("Commandfile nicht gefunden -- " + path);
                         }
                     }
                 }
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception exception = ex;
                     // Loudmodus is true by default and nothing shown changes it, so errors are
                     // shown in a message box as well as logged.
                     if (Module1.Loudmodus)
-                        Interaction.MsgBox((object)exception.ToString());
-                    if (Operators.CompareString(str, "", false) == 0)
-                        str = "###" + Strings.Format(DateAndTime.Now, "yyyyMMdd_HHmmss") + "####";
-                    str = str + "\r\nFehler beim erstellen der DWF Dateien. (" + exception.ToString() + ")";
+                        Interaction.MsgBox(ex.ToString());
+                    if (Operators.CompareString(logText, "", false) == 0)
+                        logText = "###" + Strings.Format(DateAndTime.Now, "yyyyMMdd_HHmmss") + "####";
+                    logText = logText + "\r\nFehler beim erstellen der DWF Dateien. (" + ex.ToString() + ")";
                     ProjectData.ClearProjectError();
                 }
                 finally
@@ -364,7 +355,7 @@ namespace ZalsaTro
                     // This runs on success and on error alike, with the default log file when an
                     // error came before it was set. It replaces the whole log file instead of
                     // appending to it.
-                    File.WriteAllText((Module1.tLogFile ?? new FileInfo(Path.Combine(MyProject.Application.Info.DirectoryPath, "ZalsaTro.log"))).FullName, str);
+                    File.WriteAllText((Module1.tLogFile ?? new FileInfo(Path.Combine(MyProject.Application.Info.DirectoryPath, "ZalsaTro.log"))).FullName, logText);
                 }
             }
         }
@@ -373,25 +364,24 @@ namespace ZalsaTro
         {
             // There are up to 10 tries with a 2 second pause after each failure. If all fail, the
             // command is dropped, false is returned and the next one is sent.
-            int num = 10;
-            bool flag = false;
-            while (!flag && num > 0)
+            int triesLeft = 10;
+            bool sent = false;
+            while (!sent && triesLeft > 0)
             {
                 try
                 {
                     doc.SendCommand(cmd);
-                    flag = true;
+                    sent = true;
                 }
                 catch (Exception ex)
                 {
-                    Exception exception = ex;
-                    ProjectData.SetProjectError(exception);
-                    num = checked(num - 1);
+                    ProjectData.SetProjectError(ex);
+                    triesLeft = checked(triesLeft - 1);
                     Thread.Sleep(2000);
                     ProjectData.ClearProjectError();
                 }
             }
-            return flag;
+            return sent;
         }
     }
 }
