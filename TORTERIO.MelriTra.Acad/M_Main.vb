@@ -101,8 +101,7 @@ Module M_Main
                 Dim FileDir As String = My.Computer.FileSystem.GetFileInfo(sFirstFileName).DirectoryName
                 Dim FileList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(FileDir, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*.dwg"})
                 If Not FileList Is Nothing AndAlso FileList.Count > 0 Then
-                    For Each di In FileList
-                        Dim dwg As String = di
+                    For Each dwg In FileList
                         ' The drawings are moved, not copied. After this step the source
                         ' folder no longer holds its top-level DWGs, and any that fail to
                         ' convert stay in the temp folder.
@@ -134,7 +133,7 @@ Module M_Main
 
         'dwg-files to acad open-close
         If bRet Then
-            Dim dwgfielList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(sTempDirectory, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*.dwg"})
+            Dim dwgFileList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(sTempDirectory, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*.dwg"})
             Dim sDwgFileName As String = ""
             Try
                 ' iRadWMax counts the drawings left for the current AutoCAD session. In
@@ -143,7 +142,7 @@ Module M_Main
                 ' Int32.MaxValue means a single session handles every drawing.
                 Dim iRadWMax As Integer = radWPerSingleDrawing
                 If Not singleDrawingMode Then iRadWMax = Int32.MaxValue
-                For Each dwg In dwgfielList
+                For Each dwg In dwgFileList
                     ' Setting ixTry to -1 ends the While loop for this drawing; each failed attempt
                     ' counts it down, so a drawing gets at most two.
                     Dim ixTry As Integer = 2    'only 2 attempts for hang-situation with accadHasFreezed
@@ -284,8 +283,7 @@ Module M_Main
             Try
                 Dim pdFlist As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(sTempDirectory, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*.pdf"})
                 If Not pdFlist Is Nothing AndAlso pdFlist.Count > 0 Then
-                    For Each pdf In pdFlist
-                        Dim lastPDF As String = pdf
+                    For Each lastPDF In pdFlist
                         ' The outer loop visits every member of a group, but after a
                         ' successful merge the members are deleted, so this check makes the
                         ' later members of an already merged group skip the work.
@@ -310,8 +308,7 @@ Module M_Main
                             ' When the merge fails, every member's PDF and CSV is renamed with
                             ' "_RenamedToError", and any older file of that name is replaced.
                             If Adobe.concatenatePdfDocuments(pdLst, NewPDFname) = False Then
-                                For Each pdfs In pdLst.Values
-                                    Dim pErr As String = pdfs
+                                For Each pErr In pdLst.Values
                                     Try
                                         ' 06.225-026D-A1007-00B.vorher_ganz.pdf
                                         Dim filePath As String = Left(pErr, pErr.Length - 4)
@@ -334,8 +331,7 @@ Module M_Main
                                 ' each member's log to them.
                                 If My.Computer.FileSystem.FileExists(NewErrLog) Then My.Computer.FileSystem.DeleteFile(NewErrLog)
                                 If My.Computer.FileSystem.FileExists(NewAllLog) Then My.Computer.FileSystem.DeleteFile(NewAllLog)
-                                For Each pdfss In pdLst.Values
-                                    Dim pfss As String = pdfss
+                                For Each pfss In pdLst.Values
                                     Try
                                         ' All members except a source that already has the
                                         ' merged name are deleted, compared
@@ -433,7 +429,7 @@ Module M_Main
                             Next
                             Dim csvlist As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(sTempDirectory, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*.csv"})
                             Dim allCsvText As String = ""
-                            Dim m3Error As Boolean = False
+                            Dim csvError As Boolean = False
                             For Each cf In csvlist
                                 ' "XSymbolica.csv" maps to "XSymbolica_ExportErr.log", the
                                 ' same merged error log that was built next to the merged PDF.
@@ -460,7 +456,7 @@ Module M_Main
                                             allCsvText &= vbCrLf & CsvRows(1)
                                         Else
                                             TORTERIOTools.TORTERIOMessaging.MessageAdd("Incorrect CSV-File as input ('" + cf + "')", "TORTERIO.MelriTra.Main")
-                                            m3Error = True
+                                            csvError = True
                                         End If
                                     End If
                                 End If
@@ -468,17 +464,17 @@ Module M_Main
                                     If My.Computer.FileSystem.FileExists(cf) Then My.Computer.FileSystem.DeleteFile(cf)
                                 End If
                             Next
-                            If MoveOrRenameOK AndAlso m3Error = False Then
+                            If MoveOrRenameOK AndAlso csvError = False Then
                                 ' This removes the blank lines left where CSV texts were
                                 ' joined.
                                 allCsvText = Replace(allCsvText, vbCrLf + vbCrLf, vbCrLf, , , CompareMethod.Binary)
                                 My.Computer.FileSystem.WriteAllText(SymbolicaDestDir & "\Symbolica01.csv", allCsvText, False, CSVFileEncoding)
-                                m3Error = Not My.Computer.FileSystem.FileExists(SymbolicaDestDir & "\Symbolica01.csv")
+                                csvError = Not My.Computer.FileSystem.FileExists(SymbolicaDestDir & "\Symbolica01.csv")
                             End If
                             ' Any error removes the PDFs and CSVs already moved into the
                             ' destination folder, so a partial delivery is never left behind.
                             ' The empty timestamped folder itself remains.
-                            If Not MoveOrRenameOK OrElse m3Error Then
+                            If Not MoveOrRenameOK OrElse csvError Then
                                 Dim rejFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(SymbolicaDestDir, FileIO.SearchOption.SearchTopLevelOnly, "*.pdf", "*.csv")
                                 For Each ritm In rejFiles
                                     Try
@@ -489,20 +485,16 @@ Module M_Main
                                 Next
                             End If
                         Else
-                            Dim txt As String = "Error creating destination directory ('" + SymbolicaDestDir + "')"
-                            TORTERIOTools.TORTERIOMessaging.MessageAdd(txt, "TORTERIO.MelriTra.Main")
+                            TORTERIOTools.TORTERIOMessaging.MessageAdd("Error creating destination directory ('" + SymbolicaDestDir + "')", "TORTERIO.MelriTra.Main")
                         End If
                     Catch ex As Exception
-                        Dim txt As String = "Copying data to SambaShare failed with unknown error"
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd(txt, "TORTERIO.MelriTra.Main", ex)
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd("Copying data to SambaShare failed with unknown error", "TORTERIO.MelriTra.Main", ex)
                     End Try
                 Else
-                    Dim txt As String = "DestinationDirectory does not exist/not accessable ('" + destDirectory + "')"
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd(txt, "TORTERIO.MelriTra.Main")
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd("DestinationDirectory does not exist/not accessable ('" + destDirectory + "')", "TORTERIO.MelriTra.Main")
                 End If
             Else
-                Dim txt As String = "No PDF's created"
-                TORTERIOTools.TORTERIOMessaging.MessageAdd(txt, "TORTERIO.MelriTra.Main")
+                TORTERIOTools.TORTERIOMessaging.MessageAdd("No PDF's created", "TORTERIO.MelriTra.Main")
             End If
         End If
 
@@ -519,9 +511,9 @@ Module M_Main
             Try
                 ' The pattern matches both per-drawing logs and merged
                 ' "Symbolica_ExportErr.log" files.
-                Dim ErrLgFiels As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(sTempDirectory, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*ExportErr.log"})
-                If Not ErrLgFiels Is Nothing AndAlso ErrLgFiels.Count > 0 Then
-                    For Each szFN In ErrLgFiels
+                Dim ErrLgFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(sTempDirectory, FileIO.SearchOption.SearchTopLevelOnly, New String() {"*ExportErr.log"})
+                If Not ErrLgFiles Is Nothing AndAlso ErrLgFiles.Count > 0 Then
+                    For Each szFN In ErrLgFiles
                         Dim sNextContent = My.Computer.FileSystem.ReadAllText(szFN)
                         My.Computer.FileSystem.WriteAllText(Mes03ErrLogFile, vbCrLf & "ExportErrLog of " & szFN & vbCrLf & sNextContent, True)
                         My.Computer.FileSystem.DeleteFile(szFN)

@@ -34,14 +34,14 @@ Module M_Main
         End If
 
         ' The same timeout is used for the first idle wait and for the wait before each group.
-        Dim tWaitTimeSecondsBICSCADStart As Integer = 20
+        Dim tWaitTimeSecondsBricsCADStart As Integer = 20
         Dim tNoExit As Boolean = False
-        Dim tMaxParallelBricsCadProcesses As Integer = 10
+        Dim tWaitTimeSecondsBricsCADInit As Integer = 10
         Dim tRunDayOfWeek As Boolean = False
         Dim tRunTime As Integer = 1
         Dim tRunLogActive As Boolean = False
         ' X - Don't Exit BricsCAD-processes (for tests)
-        ' T8 - Sets MaxParallelBricsCadProcesses = 8
+        ' T8 - Sets WaitTimeSecondsBricsCADInit = 8
         ' R5 - Runs on any day, but if there's other actions, not later than Hour 5 (from 0 to 5)
         ' L - Logging on Userdesktop
         If tCmdArgs.Count > 4 Then
@@ -53,7 +53,7 @@ Module M_Main
                 ' invalid values keep the default of 10.
                 If tCmdArgs.Item(tZ).ToUpper.StartsWith("-T") Then
                     tTmpInt = CInt(Val(Mid(tCmdArgs.Item(tZ), 3)))
-                    If tTmpInt > 0 Then tMaxParallelBricsCadProcesses = tTmpInt
+                    If tTmpInt > 0 Then tWaitTimeSecondsBricsCADInit = tTmpInt
                 ElseIf tCmdArgs.Item(tZ).StartsWith("-") Then
                     If tCmdArgs.Item(tZ).ToUpper.Contains("R") Then
                         tTmpInt = CInt(Val(Mid(tCmdArgs.Item(tZ), tCmdArgs.Item(tZ).ToUpper.IndexOf("R") + 2)))
@@ -159,39 +159,39 @@ Module M_Main
 
 
                         Try
-                            tAcadInterface = getAcadInterface(tMaxParallelBricsCadProcesses)
-                            tOK = (tAcadInterface IsNot Nothing) AndAlso tAcadInterface.WaitForQuiescent(tWaitTimeSecondsBICSCADStart, False)
+                            tAcadInterface = getAcadInterface(tWaitTimeSecondsBricsCADInit)
+                            tOK = (tAcadInterface IsNot Nothing) AndAlso tAcadInterface.WaitForQuiescent(tWaitTimeSecondsBricsCADStart, False)
                         Catch ex As Exception
                             tOK = False
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unknown Error occured (" & CADProductName & " Process-Start for complete application)", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         End Try
 
 
-                        For Each tz As SortedList(Of String, String) In tSortedListDWGFiles.Values
+                        For Each tDwgGroup As SortedList(Of String, String) In tSortedListDWGFiles.Values
                             ' If one group fails, tOK stays False and every later group is
                             ' skipped.
                             If tOK Then
                                 ' The array size is Count - 1 because VB array bounds are
                                 ' inclusive.
-                                Dim tzFiles(tz.Values.Count - 1) As String
-                                tz.Values.CopyTo(tzFiles, 0)
+                                Dim tGroupFiles(tDwgGroup.Values.Count - 1) As String
+                                tDwgGroup.Values.CopyTo(tGroupFiles, 0)
                                 ' The application must be idle again before each group is sent.
-                                tOK = tAcadInterface.WaitForQuiescent(tWaitTimeSecondsBICSCADStart, False) AndAlso tAcadInterface.exportDocument_BRICS(tzFiles)
+                                tOK = tAcadInterface.WaitForQuiescent(tWaitTimeSecondsBricsCADStart, False) AndAlso tAcadInterface.exportDocument_BRICS(tGroupFiles)
                                 Debug.Print("xxx")
                                 Dim tSuccessExport As Boolean = False
-                                For Each tFileIn As String In tzFiles
+                                For Each tFileIn As String In tGroupFiles
                                     ' The CAD export is expected to write the CSV beside the DWG.
                                     ' For example, A.DWG becomes ASymbolica.csv; the extension is
                                     ' matched in any case.
-                                    Dim tFiledPF As String = Replace(tFileIn, ".DWG", "Symbolica.csv", , , CompareMethod.Text)
-                                    If My.Computer.FileSystem.FileExists(tFiledPF) Then
+                                    Dim tSymbolicaCsvFile As String = Replace(tFileIn, ".DWG", "Symbolica.csv", , , CompareMethod.Text)
+                                    If My.Computer.FileSystem.FileExists(tSymbolicaCsvFile) Then
 
                                         ' Only the first CSV found in a group is rewritten under
                                         ' the renamed name. The CSVs of the other files in the
                                         ' group are just deleted.
                                         If tSuccessExport = False Then
                                             Dim tFileName As String = getFileName(tFileIn)
-                                            Dim tFileNameTmp As String = (Left(tFileName, tFileName.Length - 4))
+                                            Dim tFileNameTmp As String = Left(tFileName, tFileName.Length - 4)
 
                                             ' A leading CRLF is required, so only data rows whose
                                             ' first field is the PDF name match. The header line
@@ -200,7 +200,7 @@ Module M_Main
                                             Dim tFileNameTmpOldSearch As String = vbCrLf & My.Computer.FileSystem.GetFileInfo(tFileIn).Name.ToUpper.Replace(".DWG", ".PDF") & ";"
                                             Dim tFileNameTmpNewReplace As String = vbCrLf & My.Computer.FileSystem.GetFileInfo(tFileNameTmp & ".PDF").Name.ToUpper & ";"
 
-                                            Dim tFileContent = My.Computer.FileSystem.ReadAllText(tFiledPF)
+                                            Dim tFileContent = My.Computer.FileSystem.ReadAllText(tSymbolicaCsvFile)
                                             tFileContent = Replace(tFileContent, tFileNameTmpOldSearch, tFileNameTmpNewReplace, , , CompareMethod.Text)
 
                                             ' tFileNameTmp is the getFileName path minus ".dwg",
@@ -210,7 +210,7 @@ Module M_Main
                                             tSuccessExport = True
                                         End If
 
-                                        My.Computer.FileSystem.DeleteFile(tFiledPF)
+                                        My.Computer.FileSystem.DeleteFile(tSymbolicaCsvFile)
                                     End If
                                 Next
                             End If
@@ -396,9 +396,8 @@ Module M_Main
     ''' </summary>
     Private Function getFileName(tFileNameSource As String) As String
         getFileName = tFileNameSource
-        Dim tFileNameSourceDWG As String = tFileNameSource
-        Dim tCurDir As String = My.Computer.FileSystem.GetFileInfo(tFileNameSourceDWG).DirectoryName()
-        Dim tCurFileName As String = My.Computer.FileSystem.GetFileInfo(tFileNameSourceDWG).Name().ToUpper.Replace(".DWG", "")
+        Dim tCurDir As String = My.Computer.FileSystem.GetFileInfo(tFileNameSource).DirectoryName()
+        Dim tCurFileName As String = My.Computer.FileSystem.GetFileInfo(tFileNameSource).Name().ToUpper.Replace(".DWG", "")
         Dim tSystemTmp As String = TORTERIO.TORTERIOTools.TORTERIOString.TORTERIO_StringPart(tCurFileName, 0, "-")
         Dim tFileNameTmp As String = Mid(tCurFileName, tSystemTmp.Length + 2)
         Dim tFileSplit As String() = tFileNameTmp.Split({"_"c})
@@ -406,7 +405,7 @@ Module M_Main
         ' The _ISO and _BL test runs on the whole path, directory included. With ABC-12_34_ISO_BL
         ' the result is ABC-12_34.dwg. With only two parts, such as ABC-12_ISO, the rest has no
         ' separator, so just ABC-12 is kept.
-        If tFileNameSourceDWG.ToUpper.Contains("_ISO") AndAlso tFileNameSourceDWG.ToUpper.Contains("_BL") Then
+        If tFileNameSource.ToUpper.Contains("_ISO") AndAlso tFileNameSource.ToUpper.Contains("_BL") Then
             Dim tTmpFileName As String = tFileSplit(0)
             ' An upper bound above 1 means at least three parts, so part 1 is only appended when
             ' something follows it.
