@@ -67,11 +67,11 @@ Partial Public Class ZalmeVel
             If pAdobeAppObj IsNot Nothing Then
                 ' Beim Beenden Acrobat wieder schließen und Objektvariable freigeben: 
                 Try
-                    DirectCast(pAdobeAppObj, Acrobat.CAcroApp).CloseAllDocs()
+                    pAdobeAppObj.CloseAllDocs()
                 Catch ex As Exception
                 End Try
                 Try
-                    DirectCast(pAdobeAppObj, Acrobat.CAcroApp).Exit()
+                    pAdobeAppObj.Exit()
                 Catch ex As Exception
                 End Try
                 Try
